@@ -731,7 +731,7 @@ Public Class FrmMain
             dgv1.AdvancedCellBorderStyle.Bottom = DataGridViewAdvancedCellBorderStyle.None
             dgv1.AdvancedCellBorderStyle.Top = DataGridViewAdvancedCellBorderStyle.None
             dgv1.RowTemplate.ReadOnly = True
-            dgv1.RowTemplate.Height = 15
+            dgv1.RowTemplate.Height = 18
             dgv1.RowTemplate.Resizable = DataGridViewTriState.False
             dgv1.ColumnHeadersDefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             dgv1.ColumnHeadersHeight = 18
