@@ -6,7 +6,7 @@ Imports System.Runtime.ExceptionServices
 Imports System.Threading
 
 ''' <summary>
-''' Drives FrmMain as the program joins it, on a UI thread of its own, against the SQL Server
+''' Drives FrmMain as the program joins it, on one UI thread of the tests' own, against the SQL Server
 ''' stand-in, answering its message boxes and folder dialog as a user would.
 ''' </summary>
 Public Class FrmMainTests
@@ -214,13 +214,13 @@ Public Class FrmMainTests
                 If open.GetType().Name = "MessageBoxForm" Then
                     Messages.Add(CStr(open.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(open)))
                     Press(open, "OK")
-                ElseIf tree IsNot Nothing AndAlso folder Is Nothing Then
+                ElseIf tree IsNot Nothing AndAlso Folder Is Nothing Then
                     Press(open, "Cancel")
                 ElseIf tree IsNot Nothing Then
                     Dim node = tree.Nodes(0).Nodes.Cast(Of TreeNode).First(Function(n) CStr(n.Tag) = "MyComputer://")
-                    Do Until CStr(node.Tag) = folder
+                    Do Until CStr(node.Tag) = Folder
                         node.Expand()
-                        node = node.Nodes.Cast(Of TreeNode).First(Function(n) (folder & "/").StartsWith(CStr(n.Tag).TrimEnd("/"c) & "/"))
+                        node = node.Nodes.Cast(Of TreeNode).First(Function(n) (Folder & "/").StartsWith(CStr(n.Tag).TrimEnd("/"c) & "/"))
                     Loop
                     tree.SelectedNode = node
                     Press(open, "OK")
