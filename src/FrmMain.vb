@@ -66,7 +66,8 @@ Public Class FrmMain
 
 
     Public Function GetAllHouseAccounts(Optional strLada As String = "") As DataSet
-        ' Any exception ends the loop silently; the rows decoded so far are still returned.
+        ' Any exception ends the loop silently; the rows decoded so far are still returned. A short
+        ' record is padded to its layout, so it does not end the loop.
         Try
             idxHaData = BuildIndex(dtHaData, 0)
             intPBvalue = 0
@@ -92,8 +93,8 @@ Public Class FrmMain
                     strValueRnd = String.Join("", System.Linq.Enumerable.Repeat("20", 234))
                 End If
                 strValue = CStr(dr(1))
-                strInfo = HexToStr(strValue)
-                strCtas = HexToStr(strValueRnd)
+                strInfo = HexToStr(strValue).PadRight(234)
+                strCtas = HexToStr(strValueRnd).PadRight(234)
 
                 Dim dtHaInfRow As DataRow = dtHaInf.NewRow
                 dtHaInfRow(0) = intId.ToString.PadLeft(6, " ")
@@ -104,11 +105,11 @@ Public Class FrmMain
                 dtHaInfRow(3) = strInfo.Substring(24, 24).Replace(",", " ")
                 dtHaInfRow(4) = strInfo.Substring(48, 24).Replace(",", " ")
                 dtHaInfRow(7) = strInfo.Substring(72, 24).Replace(",", " ")
-                ' strInfo must decode to at least 234 characters (218 + 16). A shorter record
-                ' throws and ends the loop.
+                ' strInfo holds at least 234 characters (218 + 16): a shorter record was padded
+                ' with spaces, so its missing fields come out blank.
                 dtHaInfRow(5) = strInfo.Substring(218, 16).Replace(",", " ")
                 dtHaInfRow(8) = strCtas.Substring(0, 24).Replace(",", " ")
-                ' strCtas must decode to at least 64 characters.
+                ' strCtas was padded the same way, so it holds at least 64 characters.
                 dtHaInfRow(6) = strCtas.Substring(24, 40).Replace(",", " ")
                 dtHaInf.Rows.Add(dtHaInfRow)
                 intId += 1
@@ -285,7 +286,7 @@ Public Class FrmMain
                 Dim rwInfRow As DataRow
                 For Each dr As DataRow In dtMovRewData.Rows
                     strInd = String.Empty
-                    strInfo = HexToStr(dr(1))
+                    strInfo = HexToStr(dr(1)).PadRight(228)
 
                     strInd = CStr(dr(0))
 
@@ -311,8 +312,8 @@ Public Class FrmMain
                     rwInfRow = dtRwInf.NewRow
                     rwInfRow("numero") = strInd.PadRight(16, " ")
                     ' Reward fields keep their commas, and DataTable_To_Text quotes those values
-                    ' instead. The customer record must decode to at least 228 characters (216 +
-                    ' 12).
+                    ' instead. A customer record shorter than 228 characters (216 + 12) was padded
+                    ' with spaces, so its missing fields come out blank.
                     rwInfRow("nombre") = strInfo.Substring(0, 24)
                     rwInfRow("telefono") = strInfo.Substring(24, 24)
                     rwInfRow("calle") = strInfo.Substring(48, 24)
@@ -336,7 +337,7 @@ Public Class FrmMain
                         Dim intcntr As Integer = 16
                         Dim dtDate As String
                         Dim dAmount As Decimal
-                        Dim dtDateParsed As Date
+                        Dim dtDateParsed As Date = Nothing
                         Do
                             Try
                                 ' Reset for every slot, so a slot that throws adds no row.
@@ -345,9 +346,9 @@ Public Class FrmMain
                                 ' already stored in rwInfRow.
                                 strInfo = strValueRnd.Substring(intcntr, 16)
                                 dtDate = ConvertPOSRHextoDec(strInfo.Substring(8, 8))
-                                ' A slot dated "0" reuses the last parsed date. The Dim has no
-                                ' initializer, so VB keeps dtDateParsed across iterations; before
-                                ' any date is parsed it holds the default Date.
+                                ' A slot dated "0" reuses the last parsed date of this account;
+                                ' before any date is parsed it holds the default Date, since the
+                                ' Dim resets it for each account.
                                 If dtDate <> "0" Then
                                     dtDateParsed = DateSerial(CInt(dtDate.Substring(2, 2)), CInt(dtDate.Substring(4, 2)), CInt(dtDate.Substring(6, 2)))
                                 End If
@@ -589,9 +590,10 @@ Public Class FrmMain
 
                     End If
 
-                    ' Values containing the separator are wrapped in double quotes.
+                    ' Values containing the separator are wrapped in double quotes, and their own
+                    ' double quotes are doubled.
                     If strData.Contains(sepChar) Then
-                        builder.Append(sep).Append("""").Append(strData).Append("""")
+                        builder.Append(sep).Append("""").Append(strData.Replace("""", """""")).Append("""")
                     Else
                         builder.Append(sep).Append(strData)
                     End If
@@ -675,9 +677,11 @@ Public Class FrmMain
         strCmdMain = "SKU_INDEX NOT LIKE '% 0001'"
 
         foundRows = New DataTable
-        foundRows = dtHaData _
-            .Select(strCmdMain) _
-            .CopyToDataTable()
+        If dtHaData.Select(strCmdMain).Length > 0 Then
+            foundRows = dtHaData _
+                .Select(strCmdMain) _
+                .CopyToDataTable()
+        End If
 
         ProgressBar1.Value = 0
         ' One step per row in foundRows, matching the increments in GetAllHouseAccounts.
@@ -1163,7 +1167,7 @@ Public Class FrmMain
 
         strCmdMain = "SKU_INDEX LIKE '% 6'"
         foundRows = New DataTable
-        If dtRwData.Rows.Count > 0 Then
+        If dtRwData.Select(strCmdMain).Length > 0 Then
             foundRows = dtRwData _
                 .Select(strCmdMain) _
                 .CopyToDataTable()

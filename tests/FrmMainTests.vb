@@ -39,6 +39,17 @@ Public Class FrmMainTests
                        ' No "0001" companion: correo and info2 come out blank.
                        Assert.Equal({"2", "1002", "Juan Perez", "Calle 5 de Mayo 45", "Monterrey", "8187654321", "", "", ""}, rows(1))
                        Assert.True(form.Controls("BtnCreaCsv").Enabled)
+
+                       ' A short record comes out padded with blanks and ends nothing.
+                       Using odd As New StandIn("short")
+                           rows = Read(form, "BtnHaLeer", "localhost," & odd.Port)
+                       End Using
+                       Assert.Equal({"1", "1000", "Luis Sosa", "", "", "", "", "", "VIP"}, rows(0))
+                       Assert.Equal({"2", "1001", "Maria Lopez"}, rows(1).Take(3))
+                       ' No house accounts at all: an empty grid.
+                       Using empty As New StandIn("empty")
+                           Assert.Empty(Read(form, "BtnHaLeer", "localhost," & empty.Port))
+                       End Using
                    End Sub)
     End Sub
 
@@ -60,6 +71,13 @@ Public Class FrmMainTests
                        Assert.Equal({"1", "0000123", "100", "25", "75", "Ana Torres", "5551234567", "Insurgentes Sur 1500, 4B", "CDMX"}, rows(0).Take(9))
                        ' No amounts record: zero totals.
                        Assert.Equal({"2", "0000456", "0", "0", "0", "Pedro Ruiz"}, rows(1).Take(6))
+
+                       ' A short customer record comes out padded with blanks and ends nothing.
+                       Using odd As New StandIn("short")
+                           rows = Read(form, "BtnRwLeer", "localhost," & odd.Port)
+                       End Using
+                       Assert.Equal({"1", "0000100", "0", "0", "0", "Luis Sosa", "", "", "", "", "", "", "", "", ""}, rows(0))
+                       Assert.Equal({"2", "0000123", "0", "0", "0", "Ana Torres"}, rows(1).Take(6))
                    End Sub)
     End Sub
 
@@ -138,9 +156,9 @@ Public Class FrmMainTests
                    End Sub)
     End Sub
 
-    ''' <summary>Types the stand-in's address, clicks a read button, waits for its worker and returns the grid's cells as trimmed text.</summary>
-    Private Function Read(form As Form, button As String) As List(Of String())
-        form.Controls("TxbSKUSvr").Text = server
+    ''' <summary>Types the stand-in's address (or another), clicks a read button, waits for its worker and returns the grid's cells as trimmed text.</summary>
+    Private Function Read(form As Form, button As String, Optional address As String = Nothing) As List(Of String())
+        form.Controls("TxbSKUSvr").Text = If(address, server)
         Press(form, button)
         Dim limit = Date.Now.AddSeconds(60)
         While Not form.Controls(button).Enabled
@@ -242,6 +260,11 @@ Public Class StandIn
     Private ReadOnly server As Process
 
     Public Sub New()
+        Me.New(Nothing)
+    End Sub
+
+    ''' <summary>Serves the databases of the folder tests/data/(data) instead of the stand-in's sample.</summary>
+    Friend Sub New(data As String)
         Dim probes = {New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0), New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)}
         Array.ForEach(probes, Sub(probe) probe.Start())
         Port = CType(probes(0).LocalEndpoint, Net.IPEndPoint).Port
@@ -249,7 +272,8 @@ Public Class StandIn
         Array.ForEach(probes, Sub(probe) probe.Stop())
         Dim root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
         Dim program = Path.Combine(root, "stubs", "SqlServer", "bin", "Debug", "net10.0", "SqlServer.dll")
-        server = Process.Start(New ProcessStartInfo("dotnet", """" & program & """ " & Port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim arguments = """" & program & """ " & Port & If(data Is Nothing, "", " """ & Path.Combine(root, "tests", "data", data) & """")
+        server = Process.Start(New ProcessStartInfo("dotnet", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         ' It prints a line once it listens.
         If server.StandardOutput.ReadLine() Is Nothing Then Throw New InvalidOperationException("The SQL Server stand-in did not start: " & program)
     End Sub
