@@ -261,22 +261,22 @@ Public Class FrmMain
                 ' "0000123". The edits go to the copy, so dtRwData keeps its original keys.
                 If dtrow.item(0).ToString.EndsWith("6") Then
                     dtrow.item(0) = dtrow.item(0).ToString.TrimEnd("6"c).Trim
-                    dtMovRewData.ImportRow(dtrow)
+                    dtInfRewData.ImportRow(dtrow)
                 ElseIf dtrow.item(0).ToString.EndsWith("7") Then
                     dtrow.item(0) = dtrow.item(0).ToString.TrimEnd("7"c).Trim
-                    dtInfRewData.ImportRow(dtrow)
+                    dtMovRewData.ImportRow(dtrow)
                 End If
             Next
             ' idxRwData keys still end in " 6" or " 7". idxRwMov is built from the 7 rows and
             ' idxRwInf from the 6 rows.
             idxRwData = BuildIndex(dtRwData, 0)
-            idxRwMov = BuildIndex(dtInfRewData, 0)
-            idxRwInf = BuildIndex(dtMovRewData, 0)
+            idxRwMov = BuildIndex(dtMovRewData, 0)
+            idxRwInf = BuildIndex(dtInfRewData, 0)
 
             intPBvalue = 0
             BGWRewards.ReportProgress(intPBvalue)
 
-            If dtMovRewData.Rows.Count > 0 Then
+            If dtInfRewData.Rows.Count > 0 Then
 
                 Dim strInd As String
                 Dim strValueRnd As String
@@ -284,7 +284,7 @@ Public Class FrmMain
                 Dim dAmountToAdd As Decimal
                 Dim dAmountToScort As Decimal
                 Dim rwInfRow As DataRow
-                For Each dr As DataRow In dtMovRewData.Rows
+                For Each dr As DataRow In dtInfRewData.Rows
                     strInd = String.Empty
                     strInfo = HexToStr(dr(1)).PadRight(228)
 
