@@ -26,7 +26,7 @@ Public Class FrmMain
     ''' <summary>
     ''' Holds the result of whichever worker ran last; its RunWorkerCompleted handler reads it.
     ''' </summary>
-    Dim dsRw As DataSet
+    Dim dsResult As DataSet
     Dim dsHaData As New DataSet
     Dim dtHaData As New DataTable
     Dim dtHaInf As New DataTable
@@ -75,7 +75,7 @@ Public Class FrmMain
             Dim intId As Integer = 1
             Dim strInd As String
             Dim strValue As String
-            Dim strValueRnd As String
+            Dim strCompanionValue As String
             Dim strInfo As String
             Dim strCtas As String
             For Each dr As DataRow In foundRows.Rows
@@ -86,15 +86,15 @@ Public Class FrmMain
                 ' key uses the same 16-wide number field.
                 Dim plukey As String = "16" & strInd.PadRight(16, " ") & "0001"
                 If idxHaData.TryGetValue(plukey, rwPlu) Then
-                    strValueRnd = CStr(rwPlu(1))
+                    strCompanionValue = CStr(rwPlu(1))
                 Else
                     ' With no companion record, 234 bytes of 0x20 decode to spaces, so the strCtas
                     ' fields come out blank instead of failing.
-                    strValueRnd = String.Join("", System.Linq.Enumerable.Repeat("20", 234))
+                    strCompanionValue = String.Join("", System.Linq.Enumerable.Repeat("20", 234))
                 End If
                 strValue = CStr(dr(1))
                 strInfo = HexToStr(strValue).PadRight(234)
-                strCtas = HexToStr(strValueRnd).PadRight(234)
+                strCtas = HexToStr(strCompanionValue).PadRight(234)
 
                 Dim dtHaInfRow As DataRow = dtHaInf.NewRow
                 dtHaInfRow(0) = intId.ToString.PadLeft(6, " ")
@@ -210,10 +210,10 @@ Public Class FrmMain
                     Try
                         strValue = CStr(dr(1))
                         strDtRec = strValue.Substring(intcntr, 16)
-                        Dim strdtReader As String = ConvertPOSRHextoDec(strDtRec.Substring(0, 8))
+                        Dim strDtSlot As String = ConvertPOSRHextoDec(strDtRec.Substring(0, 8))
                         Dim FechaDato As Date
-                        If CInt(strdtReader) <> 0 Then
-                            FechaDato = DateSerial(CInt(strdtReader.Substring(2, 2)), CInt(strdtReader.Substring(4, 2)), CInt(strdtReader.Substring(6, 2)))
+                        If CInt(strDtSlot) <> 0 Then
+                            FechaDato = DateSerial(CInt(strDtSlot.Substring(2, 2)), CInt(strDtSlot.Substring(4, 2)), CInt(strDtSlot.Substring(6, 2)))
                         Else
                             strValue = strValue
                         End If
@@ -279,7 +279,7 @@ Public Class FrmMain
             If dtInfRewData.Rows.Count > 0 Then
 
                 Dim strInd As String
-                Dim strValueRnd As String
+                Dim strCompanionValue As String
                 Dim strInfo As String
                 Dim dAmountToAdd As Decimal
                 Dim dAmountToScort As Decimal
@@ -292,19 +292,19 @@ Public Class FrmMain
 
                     ' Looks up the matching 7 row by the bare number.
                     If idxRwMov.TryGetValue(strInd, rwPlu) Then
-                        strValueRnd = CStr(rwPlu(1))
+                        strCompanionValue = CStr(rwPlu(1))
                     Else
                         ' With no amounts record, every total and slot amount is zero, so the
                         ' account gets zero totals and no movement rows.
-                        strValueRnd = String.Join("", System.Linq.Enumerable.Repeat("00", 234))
+                        strCompanionValue = String.Join("", System.Linq.Enumerable.Repeat("00", 234))
                     End If
                     Try
-                        Decimal.TryParse(ConvertPOSRHextoDec(strValueRnd.Substring(0, 8)), dAmountToAdd)
+                        Decimal.TryParse(ConvertPOSRHextoDec(strCompanionValue.Substring(0, 8)), dAmountToAdd)
                     Catch ex As Exception
 
                     End Try
                     Try
-                        Decimal.TryParse(ConvertPOSRHextoDec(strValueRnd.Substring(8, 8)), dAmountToScort)
+                        Decimal.TryParse(ConvertPOSRHextoDec(strCompanionValue.Substring(8, 8)), dAmountToScort)
                     Catch ex As Exception
 
                     End Try
@@ -335,7 +335,7 @@ Public Class FrmMain
                         ' hex chars, covering hex 16 to 255. Each slot holds the amount first and
                         ' the date second, the opposite order from gift cards.
                         Dim intcntr As Integer = 16
-                        Dim dtDate As String
+                        Dim strDate As String
                         Dim dAmount As Decimal
                         Dim dtDateParsed As Date = Nothing
                         Do
@@ -344,13 +344,13 @@ Public Class FrmMain
                                 dAmount = 0
                                 ' strInfo is reused for the slot text; the customer fields are
                                 ' already stored in rwInfRow.
-                                strInfo = strValueRnd.Substring(intcntr, 16)
-                                dtDate = ConvertPOSRHextoDec(strInfo.Substring(8, 8))
+                                strInfo = strCompanionValue.Substring(intcntr, 16)
+                                strDate = ConvertPOSRHextoDec(strInfo.Substring(8, 8))
                                 ' A slot dated "0" reuses the last parsed date of this account;
                                 ' before any date is parsed it holds the default Date, since the
                                 ' Dim resets it for each account.
-                                If dtDate <> "0" Then
-                                    dtDateParsed = DateSerial(CInt(dtDate.Substring(2, 2)), CInt(dtDate.Substring(4, 2)), CInt(dtDate.Substring(6, 2)))
+                                If strDate <> "0" Then
+                                    dtDateParsed = DateSerial(CInt(strDate.Substring(2, 2)), CInt(strDate.Substring(4, 2)), CInt(strDate.Substring(6, 2)))
                                 End If
                                 Decimal.TryParse(ConvertPOSRHextoDec(strInfo.Substring(0, 8)), dAmount)
                             Catch ex As Exception
@@ -486,10 +486,10 @@ Public Class FrmMain
     Function CheckDatabaseExists(ByVal dataBase As String) As Boolean
         Dim tmpConn As String = "Data Source=" & mStrSKUServer & ";Initial Catalog=master;uid=sa;pwd=<password>;Connection Timeout=10"
 
-        Dim sqlCreateDBQuery As String
+        Dim sqlCheckDBQuery As String
         Dim result As Boolean = False
 
-        sqlCreateDBQuery = "SELECT * FROM master.dbo.sysdatabases WHERE name = @name"
+        sqlCheckDBQuery = "SELECT * FROM master.dbo.sysdatabases WHERE name = @name"
 
         Using tmpConnn As New SqlConnection(tmpConn)
 
@@ -498,7 +498,7 @@ Public Class FrmMain
 
                 tmpConnn.Open()
 
-                Using sqlCmd As New SqlCommand(sqlCreateDBQuery, tmpConnn)
+                Using sqlCmd As New SqlCommand(sqlCheckDBQuery, tmpConnn)
                     sqlCmd.Parameters.AddWithValue("@name", dataBase)
                     Using srrd As SqlDataReader = sqlCmd.ExecuteReader
                         result = srrd.HasRows
@@ -696,7 +696,7 @@ Public Class FrmMain
 
 
     Private Sub BGWClients_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWClients.DoWork
-        dsRw = GetAllHouseAccounts()
+        dsResult = GetAllHouseAccounts()
 
     End Sub
 
@@ -704,7 +704,7 @@ Public Class FrmMain
 
         dtInf = New DataTable
 
-        dtInf = dsRw.Tables("inf")
+        dtInf = dsResult.Tables("inf")
         DGVClients.DataSource = Nothing
         ' Called before binding for the grid-wide settings, and again after binding, because
         ' column widths and formats need the columns that binding creates.
@@ -1022,7 +1022,7 @@ Public Class FrmMain
     End Sub
 
     Private Sub BGWGiftCards_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BGWGiftCards.DoWork
-        dsRw = GetAllGiftCards()
+        dsResult = GetAllGiftCards()
     End Sub
 
     Private Sub BGWGiftCards_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles BGWGiftCards.ProgressChanged
@@ -1033,8 +1033,8 @@ Public Class FrmMain
     Private Sub BGWGiftCards_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BGWGiftCards.RunWorkerCompleted
         dtInf = New DataTable
 
-        dtInf = dsRw.Tables("inf")
-        dtMov = dsRw.Tables("mov")
+        dtInf = dsResult.Tables("inf")
+        dtMov = dsResult.Tables("mov")
 
         DGVClients.DataSource = Nothing
         FormatoDgvOrder1(DGVClients, Color.GreenYellow)
@@ -1051,20 +1051,20 @@ Public Class FrmMain
     Private Sub dt_To_CSV(getdata As DataTable, strFilename As String, Sep As String)
         ' Create the CSV file to which grid data will be exported.
 
-        Dim sw As New StringBuilder
+        Dim builder As New StringBuilder
 
 
         For Each row As DataRow In getdata.Rows
             For Each col As DataColumn In getdata.Columns
-                sw.Append(WriteCSVLine(row(col.ColumnName).ToString, Sep) & Sep)
+                builder.Append(WriteCSVLine(row(col.ColumnName).ToString, Sep) & Sep)
 
             Next
-            sw.Remove(sw.Length - 1, 1)
+            builder.Remove(builder.Length - 1, 1)
 
-            sw.AppendLine()
+            builder.AppendLine()
         Next
 
-        File.WriteAllText(strFilename, sw.ToString())
+        File.WriteAllText(strFilename, builder.ToString())
 
     End Sub
 
@@ -1079,21 +1079,21 @@ Public Class FrmMain
             End If
 
             Dim sepCode As Integer = AscW(Sep)
-            Dim mustReplaceSep As Boolean = False
+            Dim mustDoubleQuotes As Boolean = False
             Dim mustQuote As Boolean = False
 
             ' check for characters that might need quoting
 
             For Each c As Char In input
                 If c = Chr(34) Then
-                    mustReplaceSep = True
+                    mustDoubleQuotes = True
                 ElseIf c = ChrW(sepCode) Then
                     mustQuote = True
                 End If
-                If mustQuote AndAlso mustReplaceSep Then Exit For
+                If mustQuote AndAlso mustDoubleQuotes Then Exit For
             Next
 
-            If mustReplaceSep AndAlso mustQuote Then
+            If mustDoubleQuotes AndAlso mustQuote Then
                 ' quote the value and replace occurrences of " by ""
                 input = input.Replace(Chr(34), Chr(34) & Chr(34))
             End If
@@ -1186,7 +1186,7 @@ Public Class FrmMain
     End Sub
 
     Private Sub BGWRewards_DoWork(sender As Object, e As DoWorkEventArgs) Handles BGWRewards.DoWork
-        dsRw = GetAllRewards()
+        dsResult = GetAllRewards()
     End Sub
 
     Private Sub BGWRewards_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles BGWRewards.ProgressChanged
@@ -1195,8 +1195,8 @@ Public Class FrmMain
 
     Private Sub BGWRewards_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BGWRewards.RunWorkerCompleted
         dtInf = New DataTable
-        dtInf = dsRw.Tables("inf")
-        dtMov = dsRw.Tables("mov")
+        dtInf = dsResult.Tables("inf")
+        dtMov = dsResult.Tables("mov")
 
         DGVClients.DataSource = Nothing
         FormatoDgvOrder1(DGVClients, Color.LightCyan)
