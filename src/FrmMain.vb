@@ -48,7 +48,7 @@ Public Class FrmMain
     Dim foundRows As New DataTable
     Dim dtInf As New DataTable
     Dim dtMov As New DataTable
-    Dim op As New FolderBrowserDialog
+    Dim folderDialog As New FolderBrowserDialog
     Dim strPath As String
     ''' <summary>
     ''' 1 is house accounts, 2 gift cards, 3 rewards. It is set by the Leer routine last started,
@@ -430,16 +430,16 @@ Public Class FrmMain
     ''' length, the last single character forms its own pair and moves to the front.
     ''' </summary>
     Function Reverse(ByVal theString As String) As String
-        Dim aBigString() As String = New String((Len(theString) - 1) \ 2) {}
+        Dim pairs() As String = New String((Len(theString) - 1) \ 2) {}
         Dim j As Integer
 
         For i As Integer = 1 To Len(theString) Step 2
-            aBigString(j) = Mid(theString, i, 2)
+            pairs(j) = Mid(theString, i, 2)
             j = j + 1
         Next
 
-        Array.Reverse(aBigString)
-        Return String.Join("", aBigString)
+        Array.Reverse(pairs)
+        Return String.Join("", pairs)
     End Function
     ''' <summary>
     ''' With wrd 4, all four bytes are swapped: 0x10270000 becomes 0x00002710. With wrd 2, the two
@@ -491,21 +491,21 @@ Public Class FrmMain
 
         sqlCheckDBQuery = "SELECT * FROM master.dbo.sysdatabases WHERE name = @name"
 
-        Using tmpConnn As New SqlConnection(tmpConn)
+        Using cn As New SqlConnection(tmpConn)
 
             Try
 
 
-                tmpConnn.Open()
+                cn.Open()
 
-                Using sqlCmd As New SqlCommand(sqlCheckDBQuery, tmpConnn)
+                Using sqlCmd As New SqlCommand(sqlCheckDBQuery, cn)
                     sqlCmd.Parameters.AddWithValue("@name", dataBase)
-                    Using srrd As SqlDataReader = sqlCmd.ExecuteReader
-                        result = srrd.HasRows
+                    Using reader As SqlDataReader = sqlCmd.ExecuteReader
+                        result = reader.HasRows
                     End Using
                 End Using
 
-                tmpConnn.Close()
+                cn.Close()
 
             Catch ex As Exception
                 Return False 'Could not connect to Database
@@ -514,13 +514,13 @@ Public Class FrmMain
 
         Return result
     End Function
-    Function Text_To_DataTable(ByVal path As String, ByVal delimitter As Char, ByVal header As Boolean) As DataTable
+    Function Text_To_DataTable(ByVal path As String, ByVal delimiter As Char, ByVal header As Boolean) As DataTable
         Dim dt As DataTable = Nothing
         Using reader As New FileIO.TextFieldParser(path)
 
             reader.TextFieldType = FileIO.FieldType.Delimited
             reader.HasFieldsEnclosedInQuotes = True
-            reader.SetDelimiters(delimitter)
+            reader.SetDelimiters(delimiter)
             Dim items As String()
             Dim flag As Boolean = True
 
@@ -708,9 +708,9 @@ Public Class FrmMain
         DGVClients.DataSource = Nothing
         ' Called before binding for the grid-wide settings, and again after binding, because
         ' column widths and formats need the columns that binding creates.
-        FormatoDgvOrder1(DGVClients, Color.Yellow)
+        FormatoDgv(DGVClients, Color.Yellow)
         DGVClients.DataSource = dtInf
-        FormatoDgvOrder1(DGVClients, Color.Yellow)
+        FormatoDgv(DGVClients, Color.Yellow)
         BtnGCLeer.Enabled = True
         BtnRwLeer.Enabled = True
         BtnHaLeer.Enabled = True
@@ -722,7 +722,7 @@ Public Class FrmMain
         ' row count.
         ProgressBar1.Value = intPBvalue
     End Sub
-    Public Sub FormatoDgvOrder1(dgv1 As DataGridView, colColor As Color)
+    Public Sub FormatoDgv(dgv1 As DataGridView, colColor As Color)
         Try
             dgv1.ReadOnly = True
             dgv1.AllowUserToAddRows = False
@@ -743,10 +743,10 @@ Public Class FrmMain
             dgv1.ColumnHeadersVisible = True
             dgv1.RowHeadersVisible = False
 
-            Dim dgvCellStyle3 As New DataGridViewCellStyle()
+            Dim altRowStyle As New DataGridViewCellStyle()
 
-            dgvCellStyle3.BackColor = colColor
-            dgv1.AlternatingRowsDefaultCellStyle = dgvCellStyle3
+            altRowStyle.BackColor = colColor
+            dgv1.AlternatingRowsDefaultCellStyle = altRowStyle
 
             ' Each read shows a different column set, so every column setting is guarded by
             ' Contains.
@@ -851,14 +851,14 @@ Public Class FrmMain
         ' The default folder is created first so the dialog can open on it.
         System.IO.Directory.CreateDirectory(strPath)
 
-        op.Reset()
-        op.RootFolder = Environment.SpecialFolder.Desktop
-        op.SelectedPath = strPath
-        op.ShowNewFolderButton = True
-        Dim resultFolder = op.ShowDialog()
+        folderDialog.Reset()
+        folderDialog.RootFolder = Environment.SpecialFolder.Desktop
+        folderDialog.SelectedPath = strPath
+        folderDialog.ShowNewFolderButton = True
+        Dim resultFolder = folderDialog.ShowDialog()
 
         If resultFolder = DialogResult.OK Or resultFolder = DialogResult.Yes Then
-            directoryFolder = op.SelectedPath
+            directoryFolder = folderDialog.SelectedPath
             retValue = True
         Else
             ' On cancel, strPath stays at the default folder and callers export nothing.
@@ -1037,9 +1037,9 @@ Public Class FrmMain
         dtMov = dsResult.Tables("mov")
 
         DGVClients.DataSource = Nothing
-        FormatoDgvOrder1(DGVClients, Color.GreenYellow)
+        FormatoDgv(DGVClients, Color.GreenYellow)
         DGVClients.DataSource = dtInf
-        FormatoDgvOrder1(DGVClients, Color.GreenYellow)
+        FormatoDgv(DGVClients, Color.GreenYellow)
 
         BtnGCLeer.Enabled = True
         BtnRwLeer.Enabled = True
@@ -1199,9 +1199,9 @@ Public Class FrmMain
         dtMov = dsResult.Tables("mov")
 
         DGVClients.DataSource = Nothing
-        FormatoDgvOrder1(DGVClients, Color.LightCyan)
+        FormatoDgv(DGVClients, Color.LightCyan)
         DGVClients.DataSource = dtInf
-        FormatoDgvOrder1(DGVClients, Color.LightCyan)
+        FormatoDgv(DGVClients, Color.LightCyan)
         BtnGCLeer.Enabled = True
         BtnRwLeer.Enabled = True
         BtnHaLeer.Enabled = True
