@@ -157,28 +157,24 @@ Public Class FrmMain
                 dAmount = dAmount / 100
                 dSaldo = dAmount
 
-                strValue = CStr(dr(1))
                 strDtRec = strValue.Substring(64, 8)
                 strDtRec = ConvertPOSRHextoDec(strDtRec)
                 Decimal.TryParse(strDtRec, dAmount)
                 dAmount = dAmount / 100
                 dSaldoPrev = dAmount
 
-                strValue = CStr(dr(1))
                 strDtRec = strValue.Substring(72, 8)
                 strDtRec = ConvertPOSRHextoDec(strDtRec)
                 Decimal.TryParse(strDtRec, dAmount)
                 dAmount = dAmount / 100
                 dSaldoUlt = dAmount
 
-                strValue = CStr(dr(1))
                 strDtRec = strValue.Substring(80, 8)
                 strDtRec = ConvertPOSRHextoDec(strDtRec)
                 Decimal.TryParse(strDtRec, dAmount)
                 dAmount = dAmount / 100
                 dSaldocOut = dAmount
 
-                strValue = CStr(dr(1))
                 strDtRec = strValue.Substring(48, 8)
                 strDtRec = ConvertPOSRHextoDec(strDtRec)
                 Try
@@ -208,14 +204,11 @@ Public Class FrmMain
                 intcntr = 88
                 Do
                     Try
-                        strValue = CStr(dr(1))
                         strDtRec = strValue.Substring(intcntr, 16)
                         Dim strDtSlot As String = ConvertPOSRHextoDec(strDtRec.Substring(0, 8))
                         Dim FechaDato As Date
                         If CInt(strDtSlot) <> 0 Then
                             FechaDato = DateSerial(CInt(strDtSlot.Substring(2, 2)), CInt(strDtSlot.Substring(4, 2)), CInt(strDtSlot.Substring(6, 2)))
-                        Else
-                            strValue = strValue
                         End If
                         ' Only slots with a nonzero amount become movement rows. Negative amounts
                         ' are kept.
@@ -228,7 +221,7 @@ Public Class FrmMain
                             dtGCMov.Rows.Add(rwGCMovRow)
                         End If
                     Catch ex As Exception
-                        strValue = strValue
+
                     End Try
                     intcntr += 16
                 Loop While intcntr <= 424
@@ -237,7 +230,7 @@ Public Class FrmMain
                 BGWGiftCards.ReportProgress(intPBvalue)
             Next
         Catch ex As Exception
-            intPBvalue = intPBvalue
+
         End Try
         dsGcData.Tables.Add(dtGCInf)
         dsGcData.Tables.Add(dtGCMov)
@@ -285,7 +278,6 @@ Public Class FrmMain
                 Dim dAmountToScort As Decimal
                 Dim rwInfRow As DataRow
                 For Each dr As DataRow In dtInfRewData.Rows
-                    strInd = String.Empty
                     strInfo = HexToStr(dr(1)).PadRight(228)
 
                     strInd = CStr(dr(0))
@@ -408,7 +400,6 @@ Public Class FrmMain
             revdata = CLng(Val("&H" & revdata)).ToString()
         Else
             Try
-                revdata = Reverse(value)
                 ' Short input is padded on the right, so it is treated as the low bytes: "1027"
                 ' reads as "10270000".
                 value = value.PadRight(8, "0")
@@ -461,7 +452,6 @@ Public Class FrmMain
     ''' output is half the input length, and NUL characters become spaces.
     ''' </summary>
     Function HexToStr(ByVal Data As String) As String
-        Dim l As Integer = Data.Length
         Dim S As String
         S = ""
 
@@ -563,8 +553,6 @@ Public Class FrmMain
             Dim builder As StringBuilder = New StringBuilder
 
             If (header = True) Then
-                sep = ""
-                builder = New StringBuilder
                 For Each col As DataColumn In table.Columns
                     builder.Append(sep).Append(col.ColumnName)
                     sep = sepChar
@@ -647,7 +635,6 @@ Public Class FrmMain
             BtnHaLeer.Enabled = True
             BtnGCLeer.Enabled = True
             BtnRwLeer.Enabled = True
-            BtnHaLeer.Enabled = True
             Exit Sub
         End If
         ProgressBar1.Value = 20
@@ -669,11 +656,7 @@ Public Class FrmMain
         End Using
         ProgressBar1.Value = 30
 
-        strCmdMain = "SKU_INDEX = LEFT(SKU_INDEX,2) IN ('16') AND RIGHT(SKU_INDEX,4) IN ('    ')"
-
-        strCmdMain = "SUBSTRING(SKU_INDEX, 1, 2) = '16'"
-        ' Only this last filter is applied. It keeps the main records and leaves the "0001" rows
-        ' to be reached through idxHaData.
+        ' Keeps the main records and leaves the "0001" rows to be reached through idxHaData.
         strCmdMain = "SKU_INDEX NOT LIKE '% 0001'"
 
         foundRows = New DataTable
@@ -701,8 +684,6 @@ Public Class FrmMain
     End Sub
 
     Private Sub BGWClients_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BGWClients.RunWorkerCompleted
-
-        dtInf = New DataTable
 
         dtInf = dsResult.Tables("inf")
         DGVClients.DataSource = Nothing
@@ -890,7 +871,6 @@ Public Class FrmMain
             BtnHaLeer.Enabled = True
             BtnGCLeer.Enabled = True
             BtnRwLeer.Enabled = True
-            BtnHaLeer.Enabled = True
             Exit Sub
         End If
         ProgressBar1.Value = 20
@@ -927,7 +907,6 @@ Public Class FrmMain
     ''' </summary>
     Private Sub PrepHaDataTables()
         dsHaData = New DataSet
-        dtHaInf = New DataTable
         dtHaData = New DataTable
 
         dtHaInf = New DataTable
@@ -946,8 +925,6 @@ Public Class FrmMain
     End Sub
     Private Sub PrepGCDataTables()
         dsGcData = New DataSet
-        dtGCInf = New DataTable
-        dtGCMov = New DataTable
         dtGCData = New DataTable
 
         dtGCInf = New DataTable
@@ -978,8 +955,6 @@ Public Class FrmMain
     End Sub
     Private Sub PrepRwDataTables()
         dsRwData = New DataSet
-        dtRwInf = New DataTable
-        dtRwMov = New DataTable
         dtRwData = New DataTable
         dtRwInf = New DataTable
         dtRwInf.TableName = "inf"
@@ -1031,8 +1006,6 @@ Public Class FrmMain
     End Sub
 
     Private Sub BGWGiftCards_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BGWGiftCards.RunWorkerCompleted
-        dtInf = New DataTable
-
         dtInf = dsResult.Tables("inf")
         dtMov = dsResult.Tables("mov")
 
@@ -1117,7 +1090,6 @@ Public Class FrmMain
         For Each dr As DataRow In dtInf.Rows
             dtExpInf.ImportRow(dr)
         Next
-        dtExpInf = dtExpInf
     End Sub
 
     Private Sub BtnRwLeer_Click(sender As Object, e As EventArgs) Handles BtnRwLeer.Click
@@ -1145,7 +1117,6 @@ Public Class FrmMain
             BtnHaLeer.Enabled = True
             BtnGCLeer.Enabled = True
             BtnRwLeer.Enabled = True
-            BtnHaLeer.Enabled = True
             Exit Sub
         End If
         ProgressBar1.Value = 20
@@ -1194,7 +1165,6 @@ Public Class FrmMain
     End Sub
 
     Private Sub BGWRewards_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BGWRewards.RunWorkerCompleted
-        dtInf = New DataTable
         dtInf = dsResult.Tables("inf")
         dtMov = dsResult.Tables("mov")
 
