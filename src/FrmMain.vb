@@ -409,7 +409,7 @@ Public Class FrmMain
                 revdata = ReverseBytes(Convert.ToUInt32(value, 16), 4)
             Catch ex As Exception
                 ' Non-hex text, or more than eight hex digits, gives "0".
-                revdata = CStr(0)
+                revdata = "0"
             End Try
 
         End If
@@ -464,7 +464,7 @@ Public Class FrmMain
             ' That is the same length as a default record.
             S = New String(" "c, 234)
         End Try
-        S = S.Replace(Chr(0), " "c)
+        S = S.Replace(ControlChars.NullChar, " "c)
 
         Return S
     End Function
@@ -569,8 +569,7 @@ Public Class FrmMain
                     ' becomes "     75.00". Formatting follows the current culture; with a comma
                     ' decimal separator the value contains "," and gets quoted.
                     If col.DataType = System.Type.GetType("System.Decimal") Then
-                        strData = CStr(row(col.ColumnName))
-                        strData = CDec(strData).ToString("F2")
+                        strData = CDec(row(col.ColumnName)).ToString("F2")
                         strData = strData.PadLeft(10, " ")
                     Else
                         strData = CStr(row(col.ColumnName))
@@ -1043,8 +1042,6 @@ Public Class FrmMain
 
     Shared Function WriteCSVLine(input As String, Sep As String) As String
 
-        Dim result As String
-
         Try
 
             If input Is Nothing Then
@@ -1058,7 +1055,7 @@ Public Class FrmMain
             ' check for characters that might need quoting
 
             For Each c As Char In input
-                If c = Chr(34) Then
+                If c = ControlChars.Quote Then
                     mustDoubleQuotes = True
                 ElseIf c = ChrW(sepCode) Then
                     mustQuote = True
@@ -1068,15 +1065,13 @@ Public Class FrmMain
 
             If mustDoubleQuotes AndAlso mustQuote Then
                 ' quote the value and replace occurrences of " by ""
-                input = input.Replace(Chr(34), Chr(34) & Chr(34))
+                input = input.Replace(ControlChars.Quote, ControlChars.Quote & ControlChars.Quote)
             End If
 
             If mustQuote Then
-                result = Chr(34) & input & Chr(34)
-                Return result
+                Return ControlChars.Quote & input & ControlChars.Quote
             Else
-                result = input
-                Return result
+                Return input
             End If
 
         Catch ex As Exception
