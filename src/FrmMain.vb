@@ -275,7 +275,7 @@ Public Class FrmMain
                 Dim strCompanionValue As String
                 Dim strInfo As String
                 Dim dAmountToAdd As Decimal
-                Dim dAmountToScort As Decimal
+                Dim dAmountToSubtract As Decimal
                 Dim rwInfRow As DataRow
                 For Each dr As DataRow In dtInfRewData.Rows
                     strInfo = HexToStr(dr(1)).PadRight(228)
@@ -296,7 +296,7 @@ Public Class FrmMain
 
                     End Try
                     Try
-                        Decimal.TryParse(ConvertPOSRHextoDec(strCompanionValue.Substring(8, 8)), dAmountToScort)
+                        Decimal.TryParse(ConvertPOSRHextoDec(strCompanionValue.Substring(8, 8)), dAmountToSubtract)
                     Catch ex As Exception
 
                     End Try
@@ -317,10 +317,10 @@ Public Class FrmMain
                     rwInfRow("nota2") = strInfo.Substring(204, 12)
                     rwInfRow("nota3") = strInfo.Substring(216, 12)
                     rwInfRow("compras") = dAmountToAdd / 100
-                    rwInfRow("canjes") = dAmountToScort / 100
+                    rwInfRow("canjes") = dAmountToSubtract / 100
                     ' Totals are in cents: compras 10000 and canjes 2500 give 100.00, 25.00 and a
                     ' saldo of 75.00.
-                    rwInfRow("saldo") = (dAmountToAdd - dAmountToScort) / 100
+                    rwInfRow("saldo") = (dAmountToAdd - dAmountToSubtract) / 100
                     dtRwInf.Rows.Add(rwInfRow)
                     Try
                         ' Reward movement slots start at hex 16 (byte 8). There are 15 slots of 16
